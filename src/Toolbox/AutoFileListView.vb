@@ -145,7 +145,7 @@ Public Class AutoFileListView
         RaiseEvent Progressing(Me, Nothing)
         Dim filters() = Me.fileExtensionFilter.Split(";")
         Try
-            For Each filter In filters
+            For Each filter As String In filters
                 ' A file matching several filters is offered more than once, and recAddFile drops
                 ' the repeats.
                 For Each filepath In Directory.GetFiles(folderpath, TextResources.StringTable.GetString5() & filter)
@@ -178,7 +178,7 @@ Public Class AutoFileListView
             filters = Me.fileExtensionFilter.Split(";")
             Dim filter1 As String = TextResources.StringTable.GetString0()
             Dim filter2 As String = TextResources.StringTable.GetString0()
-            For Each filter In filters
+            For Each filter As String In filters
                 If filter1 = TextResources.StringTable.GetString0() Then
                     filter1 = filter.Trim()
                 Else
@@ -214,7 +214,7 @@ Public Class AutoFileListView
                 ' Drops the leading dot and upper-cases, so "C:\a\b.Txt" becomes "TXT" and is
                 ' compared with each filter upper-cased.
                 extension = extension.Substring(1)
-                For Each filter In filters
+                For Each filter As String In filters
                     If filter.ToUpper() = extension Then
                         validextension = True
                         Exit For

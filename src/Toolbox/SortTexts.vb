@@ -38,9 +38,9 @@ Public Class SortTexts
         Dim valX2 As Double
         Dim bool As Boolean = False
         Dim bool2 As Boolean = False
-        valX1 = Commons1.ValX(value1, bool)
+        bool = ValX(value1, valX1)
         If bool = True Then
-            valX2 = Commons1.ValX(value2, bool2)
+            bool2 = ValX(value2, valX2)
             If bool2 = True Then
                 Return valX1.CompareTo(valX2)
             End If
