@@ -12,14 +12,29 @@ Friend Module Driver
         Dim before As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form))
         Dim seen As New HashSet(Of Form)(before)
         Dim ticks As Integer = 0
+        Dim failure As Exception = Nothing
         Dim timer As New Timer With {.Interval = 50}
         AddHandler timer.Tick,
             Sub()
                 ticks += 1
                 For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
                     ' A form nobody answers is closed after ten seconds, and the test fails below.
-                    If ticks > 200 AndAlso Not before.Contains(f) Then f.Close()
-                    If waiting.Count > 0 AndAlso f.Visible AndAlso seen.Add(f) Then waiting.Dequeue()(f)
+                    If ticks > 200 AndAlso Not before.Contains(f) Then
+                        failure = New Exception("left open: " & f.Text & " " & If(f.GetType().Name = "MessageBoxForm", MessageText(f), ""), failure)
+                        f.Close()
+                    End If
+                    If waiting.Count > 0 AndAlso f.Visible AndAlso seen.Add(f) Then
+                        ' Posted, so that a form the reply opens is answered in turn.
+                        Dim reply As Action(Of Form) = waiting.Dequeue()
+                        f.BeginInvoke(Sub()
+                                          Try
+                                              reply(f)
+                                          Catch ex As Exception
+                                              failure = If(failure, ex)
+                                              f.Close()
+                                          End Try
+                                      End Sub)
+                    End If
                 Next
             End Sub
         timer.Start()
@@ -28,8 +43,8 @@ Friend Module Driver
         Finally
             timer.Dispose()
         End Try
+        If failure IsNot Nothing Then Throw New Exception("a reply failed", failure)
         Assert.Empty(waiting)
-        Assert.True(ticks <= 200, "a form was left open")
     End Sub
 
     ''' <summary>
@@ -42,9 +57,56 @@ Friend Module Driver
     End Sub
 
     ''' <summary>
+    ''' A shown form that holds the controls, as a host's window does.
+    ''' </summary>
+    Friend Function Host(ParamArray controls() As Control) As Form
+        Dim f As New Form With {.Size = New Size(700, 500)}
+        f.Controls.AddRange(controls)
+        f.Show()
+        Return f
+    End Function
+
+    ''' <summary>
+    ''' Clicks the button with that text on the form, at any depth.
+    ''' </summary>
+    Friend Sub Click(ByVal f As Control, ByVal text As String)
+        For Each c As Control In f.Controls
+            If TypeOf c Is Button AndAlso c.Text = text Then
+                CType(c, Button).PerformClick()
+                Exit Sub
+            End If
+            Click(c, text)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The text of a message box (Mono draws it and keeps it in a field of the box).
+    ''' </summary>
+    Friend Function MessageText(ByVal box As Form) As String
+        Return CStr(box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box))
+    End Function
+
+    ''' <summary>
+    ''' Types into a file dialog's file name box and accepts it.
+    ''' </summary>
+    Friend Sub ChooseFile(ByVal dialog As Form, ByVal fileName As String)
+        dialog.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+        CType(dialog.AcceptButton, Button).PerformClick()
+    End Sub
+
+    ''' <summary>
     ''' The control of that name on the form, at any depth.
     ''' </summary>
     Friend Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
         Return CType(parent.Controls.Find(name, True).Single(), T)
     End Function
 End Module
+
+''' <summary>
+''' Tests of the licensed parts begin behind the licence: they set Commons2.Unlocked themselves.
+''' </summary>
+Public MustInherit Class Unlocked
+    Protected Sub New()
+        Commons2.Unlocked = True
+    End Sub
+End Class

@@ -498,7 +498,7 @@ Public Class datagridSpreadsheet
                 If filterrow.Cells(column.Index).Value IsNot Nothing Then
                     filtval = filterrow.Cells(column.Index).Value.ToString
                 End If
-                If Not String.IsNullOrEmpty(filtval) Then
+                If filtval IsNot Nothing Then
                     activecolumns.Add(column)
                 End If
             Catch
@@ -670,7 +670,7 @@ Public Class datagridSpreadsheet
 
         ' Paint a magnifier image on the cells of the filterrow
 
-        If mFilter AndAlso e.RowIndex = 0 AndAlso e.ColumnIndex > 0 Then
+        If mFilter AndAlso e.RowIndex = 0 AndAlso e.ColumnIndex >= 0 Then
             ' The cell is painted normally first. The image is then drawn on top, and Handled
             ' stops the default painting from covering it.
             e.Paint(e.CellBounds, DataGridViewPaintParts.All)
@@ -991,7 +991,6 @@ Public Class datagridSpreadsheet
             If row Is filterrow Then Continue For
             If row.IsNewRow Then Continue For
             If Not row.Visible Then Continue For
-            If row.Index <= 0 Then Continue For
 
             Dim line As String = StringTable.GetString0()
 
