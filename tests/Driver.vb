@@ -95,6 +95,17 @@ Friend Module Driver
     End Sub
 
     ''' <summary>
+    ''' Points at an item of a shown menu and clicks it with the mouse.
+    ''' </summary>
+    Friend Sub ClickItem(ByVal item As ToolStripItem)
+        Dim x As Integer = item.Bounds.X + 5
+        Dim y As Integer = item.Bounds.Y + 5
+        Fire(item.Owner, "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, x, y, 0))
+        Fire(item.Owner, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
+        Fire(item.Owner, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
+    End Sub
+
+    ''' <summary>
     ''' The control of that name on the form, at any depth.
     ''' </summary>
     Friend Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
