@@ -1003,7 +1003,7 @@ Public Class datagridSpreadsheet
                     line += mcell.Value.ToString + StringTable.GetString26()
                 End If
             Next
-            result += line.Trim(Chr(Keys.Tab)) + Environment.NewLine
+            result += line.TrimEnd(Chr(Keys.Tab)) + Environment.NewLine
         Next
 
         ' An empty result clears the clipboard instead of leaving earlier content there.
@@ -1058,7 +1058,7 @@ Public Class datagridSpreadsheet
 
                         line += column.HeaderText.Replace(Environment.NewLine, StringTable.GetString28()) + comma
                     Next
-                    w.WriteLine(line.Trim(","c))
+                    w.WriteLine(line.TrimEnd(","c))
                 End If
 
                 ' Loop all data
@@ -1078,7 +1078,7 @@ Public Class datagridSpreadsheet
                             line += mcell.Value.ToString + comma
                         End If
                     Next
-                    w.WriteLine(line.Trim(","c))
+                    w.WriteLine(line.TrimEnd(","c))
                 Next
 
                 'add an endmark at close of csv
