@@ -2,7 +2,7 @@ Public Class AutoFileListViewTests
     Inherits Unlocked
     Implements IDisposable
 
-    Private ReadOnly top As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
+    Private ReadOnly top As String = NewFolder()
     Private ReadOnly lv As New ListView
     Private ReadOnly menu As New ContextMenuStrip
     Private ReadOnly btnAdd As New Button

@@ -106,6 +106,13 @@ Friend Module Driver
     End Sub
 
     ''' <summary>
+    ''' A new empty folder of the test's own.
+    ''' </summary>
+    Friend Function NewFolder() As String
+        Return IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
+    End Function
+
+    ''' <summary>
     ''' The control of that name on the form, at any depth.
     ''' </summary>
     Friend Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T

@@ -1,7 +1,7 @@
 Public Class GridOutputTests
     Inherits GridHost
 
-    Private ReadOnly folder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
+    Private ReadOnly folder As String = NewFolder()
 
     <Fact>
     Public Sub CopiesTheVisibleRowsTabSeparated()

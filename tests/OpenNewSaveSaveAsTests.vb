@@ -1,7 +1,7 @@
 Public Class OpenNewSaveSaveAsTests
     Implements IDisposable
 
-    Private ReadOnly folder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())).FullName
+    Private ReadOnly folder As String = NewFolder()
     Private ReadOnly cmdOpen As New Button With {.Text = "Open"}
     Private ReadOnly cmdNew As New Button With {.Text = "New"}
     Private ReadOnly cmdSave As New Button With {.Text = "Save"}
