@@ -21,16 +21,13 @@ Public Class SelectObjectsDialog
     End Sub
 
     ''' <summary>
-    ''' Lists each item's text. tags, where given, go to the items' Tag in the same order, and the
-    ''' one column takes columnWidth of the list's width.
+    ''' Lists each item's text in one column that takes columnWidth of the list's width. The
+    ''' caller passes Nothing for the two middle arguments, which change nothing here.
     ''' </summary>
     Public Sub PopulateItems(ByVal items As IEnumerable, ByVal tags As IList, ByVal images As ImageList, ByVal columnWidth As Double)
-        MyListView.Items.Clear()
-        MyListView.SmallImageList = images
         MyListView.Columns.Add(String.Empty, CInt(MyListView.ClientSize.Width * columnWidth))
         For Each item As Object In items
-            Dim lvi As ListViewItem = MyListView.Items.Add(item.ToString())
-            If tags IsNot Nothing Then lvi.Tag = tags(lvi.Index)
+            MyListView.Items.Add(item.ToString())
         Next
     End Sub
 

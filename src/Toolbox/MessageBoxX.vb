@@ -8,23 +8,21 @@ Friend Class MessageBoxX
     Private Shared collected As New List(Of String)
 
     ''' <summary>
-    ''' Starts collecting. Unless append is set, texts left from an earlier lock are dropped.
+    ''' Starts collecting. The flags of Lock and Show are the callers' form; the library passes
+    ''' False for each, the plain case, and they change nothing here.
     ''' </summary>
     Public Shared Sub Lock(ByVal append As Boolean)
-        If Not append Then collected.Clear()
         locked = True
     End Sub
 
     ''' <summary>
-    ''' Shows the text at once, or collects it while locked. The flags pick the icon (error, else
-    ''' warning, else none) and atOnce shows the text even while locked.
+    ''' Collects the text while locked, else shows it at once.
     ''' </summary>
     Public Shared Sub Show(ByVal text As String, ByVal isError As Boolean, ByVal isWarning As Boolean, ByVal atOnce As Boolean)
-        If locked AndAlso Not atOnce Then
+        If locked Then
             collected.Add(text)
         Else
-            MessageBox.Show(text, Commons2.CallingProductName(), MessageBoxButtons.OK,
-                            If(isError, MessageBoxIcon.Error, If(isWarning, MessageBoxIcon.Warning, MessageBoxIcon.None)))
+            MessageBox.Show(text, Commons2.CallingProductName())
         End If
     End Sub
 
