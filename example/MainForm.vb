@@ -51,7 +51,6 @@ Public Class MainForm
         ' The text box with fields and a saved text, and the file buttons that read and write it.
         fields = New FieldTextBox(rtx, New ContextMenuStrip, New List(Of String) From {"Name", "Date*", "Customer?"},
                                   New List(Of String) From {"Dear [Name], your order of [Date1] is on its way."})
-        rtx.Text = "Dear [Name], see [Other] and [Date2]."
         Dim btnOpenFile As Button = MakeButton("Open...")
         Dim btnNewFile As Button = MakeButton("New")
         Dim btnSave As Button = MakeButton("Save")
@@ -66,6 +65,11 @@ Public Class MainForm
                                     End Sub
         AddHandler fileButtons.Save, Sub(path) IO.File.WriteAllText(path, rtx.Text)
         AddHandler rtx.TextChanged, Sub() fileButtons.Changed = True
+        ' The first text is set once the box has its window, so that its fields show highlighted.
+        AddHandler Shown, Sub()
+                              rtx.Text = "Dear [Name], see [Other] and [Date2]."
+                              fileButtons.Changed = False
+                          End Sub
 
         Dim layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2, .RowCount = 2}
         layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 50))
@@ -88,6 +92,7 @@ Public Class MainForm
         Commons2.Activate(password)
         Try
             fileList = New AutoFileListView(files, filesMenu, btnAdd, btnRemove, btnReload, btnOpen, btnClear, btnAddFolder)
+            fileList.fileExtensionFilter = "txt;csv"
             spreadsheet = New datagridSpreadsheet(grid)
             AddHandler spreadsheet.Filtered, Sub()
                                                  Dim visible, hidden As Integer
