@@ -45,6 +45,7 @@ Public Class AutoFileListViewTests
         Dim done As Integer = 0
         AddHandler list.Progressing, Sub() progress += 1
         AddHandler list.ProgressingDone, Sub() done += 1
+        list.fileExtensionFilter = "txt; csv"
         Driver.Answer(Sub() btnAddFolder.PerformClick(), Sub(d) Click(d, "OK"), Sub(box) Click(box, "No"))
         Assert.Equal({"a.txt", "b.csv"}, list.AllFiles(True))
         Assert.Equal(top, lv.Items(0).SubItems(2).Text)
@@ -76,13 +77,18 @@ Public Class AutoFileListViewTests
     <Fact>
     Public Sub AddsFilesThroughTheDialogByExtension()
         Dim types As String = Nothing
+        IO.File.WriteAllText(FileIn("e"), "")
+        list.fileExtensionFilter = "txt; csv"
         Driver.Answer(Sub() btnAdd.PerformClick(),
                       Sub(d)
                           types = d.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDownList).Text
-                          ChooseFile(d, """a.txt"" ""c.doc""")
+                          ChooseFile(d, """a.txt"" ""b.csv"" ""c.doc"" ""e""")
                       End Sub)
         Assert.Equal("Files (txt, csv)", types)
-        Assert.Equal({"a.txt|False,False,False"}, changes)
+        ' With no filter, the dialog offers every file and each is taken.
+        list.fileExtensionFilter = ""
+        Driver.Answer(Sub() btnAdd.PerformClick(), Sub(d) ChooseFile(d, """c.doc"" ""e"""))
+        Assert.Equal({"a.txt;b.csv|False,False,False", "c.doc;e|False,False,False"}, changes)
     End Sub
 
     <Fact>
@@ -125,6 +131,12 @@ Public Class AutoFileListViewTests
             If item.Text = "REMOVE" Then Assert.Equal({"b.csv", "c.doc"}, list.AllFiles(True))
         Next
         Assert.Equal(1, opened)
+        ' Without an Open button, the Open item does nothing.
+        Dim bare As New ContextMenuStrip
+        bare.Items.Add(New ToolStripMenuItem("open") With {.Tag = "open"})
+        Dim other As New AutoFileListView(New ListView, bare)
+        bare.Show(lv, New Point(5, 5))
+        ClickItem(bare.Items(0))
         Assert.Empty(list.AllFiles())
         Assert.Equal({"a.txt;b.csv;c.doc|False,False,False", "a.txt|False,True,False", "a.txt|True,False,False",
                       "Nothing|False,False,True"}, changes)

@@ -27,6 +27,15 @@ Public Class FilterDialogTests
         Assert.Equal({"(All)", "old1", "old2", "----------", "a", "b2", "b10"}, listed)
         Assert.Equal("new*", result)
         Assert.Equal("new*" & NL & "old1" & NL & "old2", recent)
+        ' Without sorting, Initialize takes no values at all.
+        Dim dialog As New Filtering.FilterDialog
+        dialog.Initialize("", Nothing, "", shallSort:=False)
+        Driver.Answer(Sub() dialog.ShowDialog(),
+                      Sub(f)
+                          Find(Of TextBox)(f, "txFilter").Text = "z"
+                          Find(Of Button)(f, "cmdOK").PerformClick()
+                      End Sub)
+        Assert.Equal("z" & NL, dialog.ResultText)
     End Sub
 
     <Fact>

@@ -27,6 +27,10 @@ Public Class GridDisplayTests
         Assert.Equal(before, grid.Rows(3).Cells(0).Style.BackColor)
         sheet.ZebraThis(False)
         Assert.Equal({False, False}, Zebra())
+        ' Without zebra, a highlight greys no row.
+        sheet.HighlightThis(grid.Rows(3))
+        sheet.HighlightThis(grid.Rows(5))
+        Assert.Equal(grid.Rows(5).Cells(0).Style.BackColor, grid.Rows(3).Cells(0).Style.BackColor)
     End Sub
 
     ''' <summary>
@@ -62,6 +66,10 @@ Public Class GridDisplayTests
         Assert.True(Compared(2, 1) < 0)
         Assert.True(Compared(1, 3) < 0)
         Assert.Equal(0, Compared(0, 1))
+        ' Numbers are compared by value, whatever their type.
+        grid.Rows(4).Cells(0).Value = 9.5
+        grid.Rows(5).Cells(0).Value = 10
+        Assert.True(Compared(4, 5) < 0)
         sheet.DoubleBuffered(True)
         Assert.True(CBool(GetType(Control).GetProperty("DoubleBuffered", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(grid)))
     End Sub

@@ -47,6 +47,12 @@ Public Class GridEditingTests
         grid.Rows(4).Cells(0).Value = "new"
         Press(Keys.Control Or Keys.Y)
         Assert.Equal({"AZ10", "AZ2", "b", "", "new"}, Column(0))
+        ' Once the add-on is disposed, the grid goes on without it.
+        sheet.Dispose()
+        grid.Columns.Add("C", "C")
+        SelectCells(4, 0)
+        Press(Keys.Delete)
+        Assert.Equal("new", grid.Rows(4).Cells(0).Value)
     End Sub
 
     <Fact>
@@ -76,6 +82,13 @@ Public Class GridEditingTests
         SelectCells(2, 1)
         ClickMenu("mnuPaste")
         Assert.Equal({"red", "Red", "AZ10", "AZ2", ""}, Column(1))
+        ' The cells left out of a copy leave their targets as they are.
+        SelectCells(0, 0, 1, 1)
+        ClickMenu("mnuCopy")
+        SelectCells(3, 0)
+        ClickMenu("mnuPaste")
+        Assert.Equal({"AZ10", "AZ2", "b", "AZ10", "c"}, Column(0))
+        Assert.Equal({"red", "Red", "AZ10", "AZ2", "Red"}, Column(1))
     End Sub
 
     Private Sub ClickMenu(ByVal name As String)

@@ -6,7 +6,8 @@ Public Class GridOutputTests
     <Fact>
     Public Sub CopiesTheVisibleRowsTabSeparated()
         grid.Rows(2).Visible = False
-        Dim expected As String = String.Join(Environment.NewLine, {"AZ10" & vbTab & "red", "AZ2" & vbTab & "Red", vbTab & "green", "c"})
+        grid.Rows(0).Cells(0).Value = Nothing
+        Dim expected As String = String.Join(Environment.NewLine, {vbTab & "red", "AZ2" & vbTab & "Red", vbTab & "green", "c"})
         Assert.Equal(expected, sheet.Copy2Clipboard())
         Assert.Equal(expected, Clipboard.GetText())
     End Sub
@@ -16,7 +17,7 @@ Public Class GridOutputTests
     ''' </summary>
     Private Function Export(ByVal path As String, ParamArray replies() As Action(Of Form)) As String
         Dim result As String = Nothing
-        Driver.Answer(Sub() result = sheet.Export2CSV(withHeaders:=True, startlines:="start", endlines:="end",
+        Driver.Answer(Sub() result = sheet.Export2CSV(comma:=";", withHeaders:=True, startlines:="start", endlines:="end",
                                                       fileD:=New SaveFileDialog With {.InitialDirectory = folder}),
                       {CType(Sub(d) ChooseFile(d, path), Action(Of Form))}.Concat(replies).ToArray())
         Return result
@@ -37,7 +38,7 @@ Public Class GridOutputTests
         Finally
             Environment.SetEnvironmentVariable("PATH", searchPath)
         End Try
-        Assert.Equal({"start", "A x,B", "AZ10,red", "AZ2,Red", ",green", "c", "end"}, IO.File.ReadAllLines(path))
+        Assert.Equal({"start", "A x;B", "AZ10;red", "AZ2;Red", ";green", "c", "end"}, IO.File.ReadAllLines(path))
         ' Without a program to show the file, the export reports it.
         Dim message As String = Nothing
         Assert.Equal("", Export(path, Sub(box)

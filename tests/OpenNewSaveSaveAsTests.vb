@@ -75,11 +75,22 @@ Public Class OpenNewSaveSaveAsTests
                                           Click(box, "OK")
                                       End Sub
         Driver.Answer(Sub() wiring.OpenFile(FileIn("a.txt")), read)
+        ' The file that failed to open does not become the current one.
+        Assert.Equal("", txFileName.Text)
+        txFileName.Text = FileIn("a.txt")
+        wiring.Changed = True
         Driver.Answer(Sub() cmdSave.PerformClick(), read)
         Driver.Answer(Sub() cmdSaveAs.PerformClick(), Sub(d) ChooseFile(d, FileIn("e.txt")), read)
         Assert.StartsWith("This file can't be opened: " & FileIn("a.txt"), texts(0))
         Assert.StartsWith("This file can't be saved: " & FileIn("a.txt"), texts(1))
         Assert.EndsWith("Error: disk", texts(2))
-        Assert.False(wiring.Changed)
+        ' Nothing was saved: the changes and the current file stay.
+        Assert.True(wiring.Changed)
+        Assert.Equal(FileIn("a.txt"), txFileName.Text)
+        ' A failed Save as for a file with no name yet stops the open.
+        txFileName.Text = ""
+        Driver.Answer(Sub() wiring.OpenFile(FileIn("c.txt")), Sub(box) Click(box, "Yes"), Sub(d) ChooseFile(d, FileIn("f.txt")), read)
+        Assert.Equal("save " & FileIn("f.txt"), events.Last())
+        Assert.Equal("", txFileName.Text)
     End Sub
 End Class

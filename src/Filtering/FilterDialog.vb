@@ -97,8 +97,8 @@ Friend Class FilterDialog
     ''' Allow to select one or multiselect items in list
     ''' </summary>
     Public Sub SetMultiSelect(ByVal multiSelect As Boolean)
-        ' Early exit keeps a repeated True call from growing the list again.
-        If multiSelect AndAlso lstItems.SelectionMode = System.Windows.Forms.SelectionMode.MultiExtended Then Exit Sub
+        ' Early exit keeps a repeated call from growing or shrinking the list again.
+        If multiSelect = (lstItems.SelectionMode = System.Windows.Forms.SelectionMode.MultiExtended) Then Exit Sub
         If multiSelect Then
             lstItems.SelectionMode = System.Windows.Forms.SelectionMode.MultiExtended
         Else
@@ -147,7 +147,7 @@ Friend Class FilterDialog
                     Exit For
                 End If
             Next
-            If Not found Then
+            If Not found AndAlso Me.availableValues IsNot Nothing Then
                 For Each value As String In Me.availableValues
                     If value.ToUpper() = text.ToUpper() Then
                         found = True

@@ -148,7 +148,7 @@ Public Class AutoFileListView
             For Each filter As String In filters
                 ' A file matching several filters is offered more than once, and recAddFile drops
                 ' the repeats.
-                For Each filepath In Directory.GetFiles(folderpath, TextResources.StringTable.GetString5() & filter)
+                For Each filepath In Directory.GetFiles(folderpath, TextResources.StringTable.GetString5() & filter.Trim())
                     If ProgressingFolderFound = -1 Then
                         Exit Sub
                     End If
@@ -209,13 +209,14 @@ Public Class AutoFileListView
             Dim FilePaths As New List(Of String)
             For Each selectedfilepath In ofd.FileNames
                 Dim extension As String = Path.GetExtension(selectedfilepath)
-                Dim validextension As Boolean = False
+                ' With no filter, the dialog offers every file, and every file is taken.
+                Dim validextension As Boolean = filters.Length = 0
                 extension = extension.ToUpper()
-                ' Drops the leading dot and upper-cases, so "C:\a\b.Txt" becomes "TXT" and is
-                ' compared with each filter upper-cased.
-                extension = extension.Substring(1)
+                ' Drops the leading dot, if any, and upper-cases, so "C:\a\b.Txt" becomes "TXT" and
+                ' is compared with each filter trimmed and upper-cased.
+                If extension.Length > 0 Then extension = extension.Substring(1)
                 For Each filter As String In filters
-                    If filter.ToUpper() = extension Then
+                    If filter.Trim().ToUpper() = extension Then
                         validextension = True
                         Exit For
                     End If
@@ -357,7 +358,7 @@ Public Class AutoFileListView
             ElseIf lastToolStripMenuItem.Tag.ToString().ToUpper() = TextResources.StringTable.GetString14() Then
                 Reload_Click(Nothing, Nothing)
             ElseIf lastToolStripMenuItem.Tag.ToString().ToUpper() = TextResources.StringTable.GetString15() Then
-                btnOpen.PerformClick()
+                If btnOpen IsNot Nothing Then btnOpen.PerformClick()
             ElseIf lastToolStripMenuItem.Tag.ToString().ToUpper() = TextResources.StringTable.GetString16() Then
                 lv.Items.Clear()
                 RaiseEvent FileChanged(Nothing, False, False, True)

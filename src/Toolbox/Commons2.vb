@@ -68,6 +68,7 @@ Public Class Commons2
         ' OK returns SelectedFilter and replaces oldwcs with the recent list. Abort (Reset)
         ' returns GetString19. Cancel or closing returns GetString0 and leaves oldwcs unchanged.
         Dim dr As DialogResult = frm.ShowDialog
+        frm.Dispose()
 
         If dr = Windows.Forms.DialogResult.OK Then
 

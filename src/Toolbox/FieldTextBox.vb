@@ -90,7 +90,7 @@ Public Class FieldTextBox
         ' Paste
         iTem = New ToolStripMenuItem
         iTem.Name = StringTable.GetString93()
-        iTem.ShortcutKeys = Keys.P Or Keys.Control
+        iTem.ShortcutKeys = Keys.V Or Keys.Control
         iTem.Size = New System.Drawing.Size(186, 22)
         iTem.Text = StringTable.GetString43()
         Items.Add(iTem)
@@ -235,6 +235,7 @@ Public Class FieldTextBox
         Next
         mTxt.Rtf = t2.Rtf
         t2.Dispose()
+        posFont.Dispose()
         mTxt.SelectionStart = saveSelectionStart
         mTxt.SelectionLength = saveSelectionLength
 

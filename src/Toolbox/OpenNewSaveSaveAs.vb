@@ -174,16 +174,17 @@ Public Class OpenNewSaveSaveAs
             ' The next open or save dialog starts in the folder of the chosen file.
             InitialDirectory = IO.Path.GetDirectoryName(filepath)
         End If
+        Dim oldPath As String = Me.txFileName.Text
         Try
             ' The path is set before Invoke, so handlers can read it. If a handler throws, the
-            ' text keeps that path and hasChanged is still cleared.
+            ' text gets the old path back and hasChanged is still cleared.
             Me.txFileName.Text = filepath
 
             OpenEvent.Invoke(filepath)
 
             Me.hasChanged = False
         Catch
-
+            Me.txFileName.Text = oldPath
             Me.hasChanged = False
             MessageBox.Show(TextResources.StringTable.GetString80() & filepath)
         End Try
@@ -204,9 +205,8 @@ Public Class OpenNewSaveSaveAs
             Return False
         ElseIf dr = Windows.Forms.DialogResult.Yes Then
             If txFileName.Text = TextResources.StringTable.GetString0() Then
-                ' A cancelled Save As leaves txFileName at GetString0, so the caller stops. If
-                ' Save As picks a path but the save throws, the path is already set and the result
-                ' is True.
+                ' A cancelled or failed Save As leaves txFileName at GetString0, so the caller
+                ' stops.
                 Me.cmdSaveAs_Click(Nothing, Nothing)
                 Return (txFileName.Text <> TextResources.StringTable.GetString0())
             Else
@@ -235,7 +235,6 @@ Public Class OpenNewSaveSaveAs
                 SaveEvent.Invoke(txFileName.Text)
                 Me.hasChanged = False
             Catch
-                Me.hasChanged = False
                 MessageBox.Show(TextResources.StringTable.GetString83() & txFileName.Text & Environment.NewLine & TextResources.StringTable.GetString84())
             End Try
         End If
@@ -256,12 +255,14 @@ Public Class OpenNewSaveSaveAs
         If sfdg.ShowDialog = Windows.Forms.DialogResult.Cancel Then Exit Sub
         Dim fp As String = sfdg.FileName
         InitialDirectory = IO.Path.GetDirectoryName(fp)
+        Dim oldPath As String = Me.txFileName.Text
         Try
             Me.txFileName.Text = fp
             SaveEvent.Invoke(fp)
             Me.hasChanged = False
         Catch ex As Exception
-            Me.hasChanged = False
+            ' Nothing was saved: the current file and hasChanged stay as they were.
+            Me.txFileName.Text = oldPath
             MessageBox.Show(TextResources.StringTable.GetString83() & fp & Environment.NewLine & TextResources.StringTable.GetString85() & ex.Message)
         End Try
     End Sub

@@ -150,7 +150,7 @@ Public Class datagridSpreadsheet
         ' drops below 50000.
         If totalfill > 50000 Then
             For Each c As DataGridViewColumn In fillcolumns
-                totalfill = totalfill - e.Column.FillWeight + 5
+                totalfill = totalfill - c.FillWeight + 5
                 c.FillWeight = 5
                 If totalfill < 50000 Then
                     Exit For
@@ -254,6 +254,21 @@ Public Class datagridSpreadsheet
     End Sub
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
 
+        ' The grid's and its form's events let go of this object, so the grid goes on without it.
+        If mDataGridView IsNot Nothing Then
+            EnableKeyUpReactor(False)
+            RemoveHandler mDataGridView.ColumnAdded, AddressOf mDataGridView_ColumnAdded
+            RemoveHandler mDataGridView.Sorted, AddressOf mDataGridView_Sorted
+            RemoveHandler mDataGridView.SortCompare, AddressOf mDataGridView_SortCompare
+            RemoveHandler mDataGridView.CellBeginEdit, AddressOf mDataGridView_CellBeginEdit
+            RemoveHandler mDataGridView.CellEndEdit, AddressOf mDataGridView_CellEndEdit
+            RemoveHandler mDataGridView.RowPostPaint, AddressOf mEnumerateRows
+            RemoveHandler mDataGridView.CellClick, AddressOf mDataGridView_CellClick
+            RemoveHandler mDataGridView.CellPainting, AddressOf mDataGridView_CellPainting
+            RemoveHandler mDataGridView.CellValueChanged, AddressOf mDataGridView_CellValueChanged
+            If mDataGridView.FindForm() IsNot Nothing Then RemoveHandler mDataGridView.FindForm().KeyUp, AddressOf HotKey_KeyUp
+            If cmenu IsNot Nothing AndAlso mDataGridView.ContextMenuStrip Is cmenu Then mDataGridView.ContextMenuStrip = Nothing
+        End If
         mDataGridView = Nothing
 
     End Sub
@@ -411,6 +426,7 @@ Public Class datagridSpreadsheet
         Dim sd = New FilterDialog
         sd.Initialize(value, tags, tag, False, StringTable.GetString0(), True, True, 5, NaturalSort)
         Dim sdres = sd.ShowDialog
+        sd.Dispose()
 
         If sdres = DialogResult.OK Then
             ' The filter value is stored upper-cased. RunFilter lower-cases both sides, so case
@@ -651,9 +667,9 @@ Public Class datagridSpreadsheet
             Return
         End If
 
-        ' Cell values are read as String for the text comparison.
-        Dim a As String = DirectCast(row1.Cells(e.Column.Index).Value, String)
-        Dim b As String = DirectCast(row2.Cells(e.Column.Index).Value, String)
+        ' Cell values of any type are read as their text for the text comparison.
+        Dim a As String = Convert.ToString(row1.Cells(e.Column.Index).Value)
+        Dim b As String = Convert.ToString(row2.Cells(e.Column.Index).Value)
 
         ' This method compares based on natural sort order of text
         Dim SortingObject As New SortTexts(NaturalSort)
@@ -775,7 +791,7 @@ Public Class datagridSpreadsheet
         End If
 
         ' In case of zebra stylings, rewrite them for this cell
-        ZebraThis(cell)
+        If mZebra Then ZebraThis(cell)
 
     End Sub
 
@@ -813,7 +829,7 @@ Public Class datagridSpreadsheet
         Dim g = inputColor.G
         Dim b = inputColor.B
         g = CByte(Math.Max(0, CInt(g) - blue))
-        b = CByte(Math.Max(255, CInt(b) - blue))
+        b = CByte(Math.Min(255, CInt(b) + blue))
         Return Color.FromArgb(inputColor.A, r, g, b)
 
     End Function
@@ -1008,7 +1024,7 @@ Public Class datagridSpreadsheet
 
         ' An empty result clears the clipboard instead of leaving earlier content there.
         If result <> StringTable.GetString0() Then
-            result = result.Trim
+            result = result.TrimEnd
             Clipboard.SetText(result)
         Else
             Clipboard.Clear()
@@ -1058,7 +1074,7 @@ Public Class datagridSpreadsheet
 
                         line += column.HeaderText.Replace(Environment.NewLine, StringTable.GetString28()) + comma
                     Next
-                    w.WriteLine(line.TrimEnd(","c))
+                    w.WriteLine(line.TrimEnd(comma.ToCharArray()))
                 End If
 
                 ' Loop all data
@@ -1078,7 +1094,7 @@ Public Class datagridSpreadsheet
                             line += mcell.Value.ToString + comma
                         End If
                     Next
-                    w.WriteLine(line.TrimEnd(","c))
+                    w.WriteLine(line.TrimEnd(comma.ToCharArray()))
                 Next
 
                 'add an endmark at close of csv
@@ -1446,6 +1462,8 @@ Public Class datagridSpreadsheet
                                 ' Ignore and continue
                             ElseIf VCell.OwningRow Is filterrow Then
                                 ' Ignore and continue
+                            ElseIf c Is Nothing Then
+                                ' A cell left out of the copy leaves its target as it is
                             Else
                                 ' Insert value
                                 cell_copy_to_cell(c, VCell)
