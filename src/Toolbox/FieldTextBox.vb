@@ -33,7 +33,7 @@ Public Class FieldTextBox
     Protected Sub Dispose(disposing As Boolean)
         If disposing Then
             ' The TextChanged handler is always added in New, so it is always removed here.
-            RemoveHandler mTxt.TextChanged, AddressOf mTxt_Resize
+            RemoveHandler mTxt.TextChanged, AddressOf mTxt_TextChanged
             If mPopup IsNot Nothing Then
                 RemoveHandler mPopup.ItemClicked, AddressOf mPopup_Clicked
                 ' The KeyDown handler is only added when mNoRemove is False, so it is only removed
@@ -57,7 +57,7 @@ Public Class FieldTextBox
                    Optional savedTexts As List(Of String) = Nothing, Optional NoDelToRemove As Boolean = False)
         mTxt = rTx
         mForm = rTx.FindForm
-        AddHandler mTxt.TextChanged, AddressOf mTxt_Resize
+        AddHandler mTxt.TextChanged, AddressOf mTxt_TextChanged
         mFieldWildcards = listFieldWildCards
         mSavedTexts = savedTexts
         mNoRemove = NoDelToRemove
@@ -197,7 +197,7 @@ Public Class FieldTextBox
 
 #Region " ...::: TEXT CHANGE :::..."
 
-    Private Sub mTxt_Resize(sender As Object, e As EventArgs)
+    Private Sub mTxt_TextChanged(sender As Object, e As EventArgs)
         ' Assigning Rtf below raises TextChanged again, and this flag stops that nested call.
         If mIsRtxChange = True Then
             Exit Sub
@@ -446,7 +446,7 @@ Public Class FieldTextBox
     Public Sub UpdateTextChanged()
         ' Re-runs the highlighting on demand, for example after wildcards were added. The handler
         ' ignores its arguments.
-        mTxt_Resize(Nothing, Nothing)
+        mTxt_TextChanged(Nothing, Nothing)
     End Sub
 
     Public Sub AddFieldWildcardIfNotExist(fieldname As String)
