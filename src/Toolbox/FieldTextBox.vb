@@ -345,13 +345,9 @@ Public Class FieldTextBox
         text = text.ToUpper
         text = text.Substring(1, text.Length - 2)
         For Each fld As String In mFieldWildcards
-            Dim myFld As String
-            myFld = fld.ToUpper
-            Dim be As Boolean = False
             ' Like-Operator (mit Wildcards)
-            be = text Like myFld
-            If be = True Then
-                Return be
+            If text Like fld.ToUpper Then
+                Return True
             End If
         Next
         Return False

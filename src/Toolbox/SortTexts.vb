@@ -36,12 +36,8 @@ Public Class SortTexts
         ' text absolut numerisch?
         Dim valX1 As Double
         Dim valX2 As Double
-        Dim bool As Boolean = False
-        Dim bool2 As Boolean = False
-        bool = ValX(value1, valX1)
-        If bool = True Then
-            bool2 = ValX(value2, valX2)
-            If bool2 = True Then
+        If ValX(value1, valX1) = True Then
+            If ValX(value2, valX2) = True Then
                 Return valX1.CompareTo(valX2)
             End If
         End If
