@@ -460,9 +460,7 @@ Public Class datagridSpreadsheet
                     cell = filterrow.Cells(column)
                     cell.UseColumnTextForButtonValue = False
 
-                    Dim value As Object = StringTable.GetString19()
-
-                    cell.Value = value
+                    cell.Value = StringTable.GetString19()
                     cell.ToolTipText = StringTable.GetString20()
                     cell.Style = cellstyleFilter
                 Next
