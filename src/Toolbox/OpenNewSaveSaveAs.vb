@@ -91,7 +91,7 @@ Public Class OpenNewSaveSaveAs
         'mnuOpen
         '
         mnuOpen.Name = TextResources.StringTable.GetString71()
-        mnuOpen.ShortcutKeys = CType((Keys.Control Or Keys.O), Keys)
+        mnuOpen.ShortcutKeys = Keys.Control Or Keys.O
         mnuOpen.Size = New System.Drawing.Size(186, 22)
         mnuOpen.Text = TextResources.StringTable.GetString72()
         AddHandler mnuOpen.Click, New EventHandler(AddressOf mnuOpen_Click)
@@ -99,7 +99,7 @@ Public Class OpenNewSaveSaveAs
         'mnuNew
         '
         mnuNew.Name = TextResources.StringTable.GetString73()
-        mnuNew.ShortcutKeys = CType((Keys.Control Or Keys.N), Keys)
+        mnuNew.ShortcutKeys = Keys.Control Or Keys.N
         mnuNew.Size = New System.Drawing.Size(186, 22)
         mnuNew.Text = TextResources.StringTable.GetString74()
         AddHandler mnuNew.Click, New EventHandler(AddressOf mnuNew_Click)
@@ -107,7 +107,7 @@ Public Class OpenNewSaveSaveAs
         'mnuSave
         '
         mnuSave.Name = TextResources.StringTable.GetString75()
-        mnuSave.ShortcutKeys = CType((Keys.Control Or Keys.S), Keys)
+        mnuSave.ShortcutKeys = Keys.Control Or Keys.S
         mnuSave.Size = New System.Drawing.Size(186, 22)
         mnuSave.Text = TextResources.StringTable.GetString76()
         AddHandler mnuSave.Click, New EventHandler(AddressOf mnuSave_Click)
@@ -115,7 +115,7 @@ Public Class OpenNewSaveSaveAs
         'mnuSaveAs
         '
         mnuSaveAs.Name = TextResources.StringTable.GetString77()
-        mnuSaveAs.ShortcutKeys = CType((Keys.Control Or Keys.S Or Keys.Shift), Keys)
+        mnuSaveAs.ShortcutKeys = Keys.Control Or Keys.S Or Keys.Shift
         mnuSaveAs.Size = New System.Drawing.Size(186, 22)
         mnuSaveAs.Text = TextResources.StringTable.GetString78()
         AddHandler mnuSaveAs.Click, New EventHandler(AddressOf mnuSaveAs_Click)

@@ -700,7 +700,7 @@ Public Class datagridSpreadsheet
         'Taken from
         'stackoverflow.com/questions/76993/how-to-double-buffer-net-controls-on-a-form
         Dim dgv As DataGridView = DataGridView
-        Dim dgvType As Type = dgv.[GetType]()
+        Dim dgvType As Type = dgv.GetType()
         ' The property is non-public and is set through reflection.
         Dim pi As PropertyInfo = dgvType.GetProperty(StringTable.GetString25(), BindingFlags.Instance Or BindingFlags.NonPublic)
         pi.SetValue(dgv, setting, Nothing)
